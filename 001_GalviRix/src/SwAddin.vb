@@ -145,6 +145,7 @@ Partial Public Class SwAddin
         iSwApp.AddFileSaveAsItem2(addinID, "JT_FileSave", "JT file (*.jt)", "jt", 2)
         iSwApp.AddFileSaveAsItem2(addinID, "PLMXML_FileSave", "PLMXML file (*.plmxml)", "plmxml", 2)
         iSwApp.AddFileOpenItem3(addinID, "PLMXML_FileOpen", "PLMXML file (*.plmxml)", "plmxml", "", "")
+        iSwApp.AddFileOpenItem3(addinID, "JT_FileOpen", "JT file (*.jt)", "jt", "", "")
 
         iCmdMgr = iSwApp.GetCommandManager(Cookie)
         AddCommandMgr()
@@ -163,10 +164,10 @@ Partial Public Class SwAddin
         If ts_inst = "" Then
             iSwApp.SendMsgToUser("TS_INST not defined")
         Else
-            Dim indx As Integer = InStrRev(ts_inst, "\")
+            Dim indx As Integer = InStrRev(ts_inst, System.IO.Path.DirectorySeparatorChar)
             ts_inst_bin = Left(ts_inst, indx)
             ts_inst = Left(ts_inst, indx - 1)
-            indx = InStrRev(ts_inst, "\")
+            indx = InStrRev(ts_inst, System.IO.Path.DirectorySeparatorChar)
             ts_inst = Left(ts_inst, indx)
             If debug Then
                 iSwApp.SendMsgToUser("ts_inst: [" & ts_inst & "]")
@@ -207,6 +208,7 @@ Partial Public Class SwAddin
         iSwApp.RemoveFileSaveAsItem2(addinID, "JT_FileSave", "JT file (*.jt)", "jt", 2)
         iSwApp.RemoveFileSaveAsItem2(addinID, "PLMXML_FileSave", "PLMXML file (*.plmxml)", "plmxml", 2)
         iSwApp.RemoveFileOpenItem2(addinID, "PLMXML_FileOpen", "PLMXML file (*.plmxml)", "plmxml")
+        iSwApp.RemoveFileOpenItem2(addinID, "JT_FileOpen", "JT file (*.jt)", "jt")
         RemoveCommandMgr()
         RemovePMP()
         DetachEventHandlers()
@@ -651,9 +653,9 @@ Partial Public Class SwAddin
             Try
 
                 Dim wrkDirectory = Environment.GetEnvironmentVariable("TEMP")
-                Dim indx As Integer = InStrRev(saveFileName, "\")
+                Dim indx As Integer = InStrRev(saveFileName, System.IO.Path.DirectorySeparatorChar)
                 Dim ofName As String = Right(saveFileName, saveFileName.Length - indx)
-                ofName = wrkDirectory & Left(ofName, saveFileName.Length - 6)
+                ofName = wrkDirectory & System.IO.Path.DirectorySeparatorChar & Left(ofName, ofName.Length - 2)
                 ofName += "sldasm"
 
 
@@ -710,9 +712,9 @@ Partial Public Class SwAddin
 
 
                 Dim wrkDirectory = Environment.GetEnvironmentVariable("TEMP")
-                Dim indx As Integer = InStrRev(saveFileName, "\")
+                Dim indx As Integer = InStrRev(saveFileName, System.IO.Path.DirectorySeparatorChar)
                 Dim ofName As String = Right(saveFileName, saveFileName.Length - indx)
-                ofName = wrkDirectory & "\" & Left(ofName, ofName.Length - 6)
+                ofName = wrkDirectory & System.IO.Path.DirectorySeparatorChar & Left(ofName, ofName.Length - 6)
                 ofName += "sldasm"
 
                 Dim command_line = ""

@@ -60,9 +60,9 @@ Public Class UserPMPage
                         ' by sw_jt, so the file that is read back is the one the converter was
                         ' told to write.
                         If SwAddin.sw_jt Then
-                            outFilePath += "\SolidWorks_JT.txt"
+                            outFilePath += System.IO.Path.DirectorySeparatorChar & "SolidWorks_JT.txt"
                         Else
-                            outFilePath += "\JT_SolidWorks.txt"
+                            outFilePath += System.IO.Path.DirectorySeparatorChar & "JT_SolidWorks.txt"
                         End If
 
                         Dim the_cmd As String = ""

@@ -290,7 +290,7 @@ Partial Public Class SwAddin
                 searchPos = InStrRev(sFileName, ".") - 1
                 assmFolderOutPathName = Replace(Left(sFileName, searchPos), "&", "_")
                 Dim TmpPath As String
-                TmpPath = assmFolderOutPathName & "\"
+                TmpPath = assmFolderOutPathName & System.IO.Path.DirectorySeparatorChar
 
                 Call TSC_UploadTdpToServer_disanostic_file_write("", "Outputdir " & Chr(34) & TmpPath & Chr(34))
                 If System.IO.Directory.Exists(TmpPath) Then
@@ -308,7 +308,7 @@ Partial Public Class SwAddin
                 If TS_TDP_UploadType <> "SOURCE" Then
                     partFolderIntOutPathName = assmFolderOutPathName & "_IntermediateData"
                     Call Delete_Directory(partFolderIntOutPathName)
-                    pathbackwardslash = partFolderIntOutPathName & "\"
+                    pathbackwardslash = partFolderIntOutPathName & System.IO.Path.DirectorySeparatorChar
                     If Not System.IO.Directory.Exists(partFolderIntOutPathName) Then
                         Try
                             Call System.IO.Directory.CreateDirectory(partFolderIntOutPathName)
@@ -323,7 +323,7 @@ Partial Public Class SwAddin
                 End If
 
                 'Get the filename without the path
-                searchPos2 = InStrRev(docPathName, "\")
+                searchPos2 = InStrRev(docPathName, System.IO.Path.DirectorySeparatorChar)
                 searchPos = Len(docPathName) - searchPos2
                 docFileName = Right(docPathName, searchPos)
                 searchPos = InStrRev(docFileName, ".")
@@ -458,7 +458,7 @@ Partial Public Class SwAddin
         Dim docPathName As String = swComp.GetPathName
         Dim searchPos As Integer
         'Get the filename without the path
-        searchPos = InStrRev(docPathName, "\")
+        searchPos = InStrRev(docPathName, System.IO.Path.DirectorySeparatorChar)
         searchPos = Len(docPathName) - searchPos
         Dim FileName As String = Right(docPathName, searchPos)
         Dim outputfilename As String = tmpPath + FileName
@@ -745,10 +745,10 @@ Partial Public Class SwAddin
 
         If ts_inst <> "" Then
             Dim Posn As Integer
-            Posn = InStrRev(ts_inst, "\")
+            Posn = InStrRev(ts_inst, System.IO.Path.DirectorySeparatorChar)
             ts_inst_bin = Left(ts_inst, Posn)
             ts_inst = Left(ts_inst, Posn - 1)
-            Posn = InStrRev(ts_inst, "\")
+            Posn = InStrRev(ts_inst, System.IO.Path.DirectorySeparatorChar)
             ts_inst = Left(ts_inst, Posn)
 
             If TS_TDP_ServerUrl = "" Then
@@ -800,7 +800,7 @@ Partial Public Class SwAddin
 
         Dim menuToolbarOption As Integer = CInt(swCommandItemType_e.swMenuItem) Or CInt(swCommandItemType_e.swToolbarItem)
 
-        iCmdGroup.AddCommandItem2("SW->DaltaRia Options", -1, "SW->DaltaRia Options", "SW->DaltaRia Options", 0, "ShowTDP", "PMPEnable", 0, menuToolbarOption)
+        iCmdGroup.AddCommandItem2("SW->DaltaRia Options", -1, "SW->DaltaRia Options", "SW->DaltaRia Options", 0, "ShowTDP", "TMPEnable", 0, menuToolbarOption)
         iCmdGroup.HasToolbar = True
         iCmdGroup.HasMenu = True
         iCmdGroup.Activate()
@@ -1223,7 +1223,7 @@ Partial Public Class SwAddin
 
             Dim outputfilename As String
             outputfilename = tsc_temp_dir
-            outputfilename = outputfilename & "\TVP_projects"
+            outputfilename = outputfilename & System.IO.Path.DirectorySeparatorChar & "TVP_projects"
             outputfilename = outputfilename & ProcID.ToString
             outputfilename = outputfilename & ".xml"
 
@@ -1390,7 +1390,7 @@ Partial Public Class SwAddin
 
             Dim outputfilename As String
             outputfilename = tsc_temp_dir
-            outputfilename = outputfilename & "\TVP_configs"
+            outputfilename = outputfilename & System.IO.Path.DirectorySeparatorChar & "TVP_configs"
             outputfilename = outputfilename & ProcID.ToString
             outputfilename = outputfilename & ".xml"
 
@@ -1419,10 +1419,10 @@ Partial Public Class SwAddin
             End If
             command_lineD = command_lineD & """" + " /SaveAsFile " + """"
             command_lineD = command_lineD & outputfilename
-            command_lineD = command_lineD & """"
+            command_lineD = command_lineD & """"""
             command_line = command_line & """" + " /SaveAsFile " + """"
             command_line = command_line & outputfilename
-            command_line = command_line & """"
+            command_line = command_line & """"""
 
             If System.IO.File.Exists(outputfilename) Then
                 Call System.IO.File.Delete(outputfilename)
@@ -1511,7 +1511,7 @@ Partial Public Class SwAddin
 
             Dim outputfilename As String
             outputfilename = tsc_temp_dir
-            outputfilename = outputfilename & "\TVP_outputTypes"
+            outputfilename = outputfilename & System.IO.Path.DirectorySeparatorChar & "TVP_outputTypes"
             outputfilename = outputfilename & ProcID.ToString
             outputfilename = outputfilename & ".xml"
 
@@ -1540,10 +1540,10 @@ Partial Public Class SwAddin
             End If
             command_lineD = command_lineD & """" + " /SaveAsFile " + """"
             command_lineD = command_lineD & outputfilename
-            command_lineD = command_lineD & """"
+            command_lineD = command_lineD & """"""
             command_line = command_line & """" + " /SaveAsFile " + """"
             command_line = command_line & outputfilename
-            command_line = command_line & """"
+            command_line = command_line & """"""
 
             If System.IO.File.Exists(outputfilename) Then
                 Call System.IO.File.Delete(outputfilename)

@@ -245,11 +245,11 @@ Public Class UserTDPage
             If Not String.IsNullOrEmpty(SwAddin.TS_TDP_DiagnosticRequired) Then
 
                 TS_TDP_DeleteTDP_Button = Configuration_Group.AddControl( _
-                    WaitForUploadbuttonID, lControlType, "Delete TDP", lAlign, controlOptionsUpload,
+                    DeleteTDPbuttonID, lControlType, "Delete TDP", lAlign, controlOptionsUpload,
                     "Deletes TDP & TDP Folder")
 
                 TS_TDP_Copy_Button = Configuration_Group.AddControl( _
-                    WaitForUploadbuttonID, lControlType, "Copy", lAlign, controlOptionsUpload,
+                    CopybuttonID, lControlType, "Copy", lAlign, controlOptionsUpload,
                     "Copys Data local")
 
             End If
