@@ -1,0 +1,5 @@
+#!/usr/bin/env bash
+# Stand-in for the converter suite's solidworks_vwr.cmd: ROOT OUT CONVTYPE [read_motion] writes
+# the intermediate (.vwr) file of the model ROOT.
+[ -f "$1" ] || { echo "solidworks_vwr: no input $1" >&2; exit 1; }
+{ echo "VWR source=$(basename "$1") conversion=$3 ${4:-}"; cat "$1"; } > "$2"
