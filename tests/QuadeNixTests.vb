@@ -193,7 +193,7 @@ Public Class QuadeNixTests
         Dim tdp As String = Path.Combine(session.Folder, "out", "top.tdp")
         sw.SaveAs(tdp)
         Assert.Contains("uploadtdp " & tdp & " - Successful", sw.Messages)
-        Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(session.Folder, "out")))
+        Assert.Equal(SwAddin.TS_TDP_DeleteTDP = 1, Directory.GetFileSystemEntries(Path.Combine(session.Folder, "out")).Length = 0)
         Using package As ZipArchive = ZipFile.OpenRead(Path.Combine(server, "uploads", "Common", "top.tdp"))
             Return package.Entries.Select(Function(e) e.FullName).OrderBy(Function(n) n).ToArray()
         End Using
@@ -216,6 +216,13 @@ Public Class QuadeNixTests
     Public Sub SaveAsTdpOfJtUploadsTheJtAndSaysThereAreNoMotionStudies()
         Assert.Equal({"top.jt"}, SaveAsTdp("JT"))
         Assert.Contains("No motion studies", sw.Messages)
+    End Sub
+
+    <Fact>
+    Public Sub WithDeleteTdpOffTheUploadKeepsThePackageAndFolders()
+        SwAddin.TS_TDP_DeleteTDP = 0
+        Assert.Equal({"top.vwr"}, SaveAsTdp("INTERMEDIATE"))
+        Assert.Equal({"top", "top.tdp", "top_IntermediateData"}, Directory.GetFileSystemEntries(Path.Combine(session.Folder, "out")).Select(Function(e) Path.GetFileName(e)).OrderBy(Function(n) n))
     End Sub
 
     <Fact>

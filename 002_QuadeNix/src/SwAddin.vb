@@ -1183,9 +1183,11 @@ Partial Public Class SwAddin
             command_line_print = command_line_print & TS_TDP_OutputTypes
 
             If TS_TDP_DeleteTDP Then
-                command_line = command_line & " deletetdp """
-                command_line_print = command_line_print & " deletetdp """
+                command_line = command_line & " deletetdp "
+                command_line_print = command_line_print & " deletetdp "
             End If
+            command_line = command_line & """"
+            command_line_print = command_line_print & """"
 
             Dim addproduct As New Process
             Try

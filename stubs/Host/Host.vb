@@ -19,7 +19,12 @@ Module Host
             Dim type As Type = Assembly.LoadFrom(Path.GetFullPath(dll)).GetTypes().First(Function(t) GetType(SolidWorks.Interop.swpublished.SwAddin).IsAssignableFrom(t))
             If register Or unregister Then
                 Dim attribute As Type = If(register, GetType(ComRegisterFunctionAttribute), GetType(ComUnregisterFunctionAttribute))
-                type.GetMethods().First(Function(m) m.IsDefined(attribute, False)).Invoke(Nothing, New Object() {type})
+                Dim method As MethodInfo = type.GetMethods().First(Function(m) m.IsDefined(attribute, False))
+                Try
+                    method.Invoke(Nothing, New Object() {type})
+                Catch ex As TargetInvocationException
+                    Console.WriteLine(type.FullName & "." & method.Name & " threw: " & ex.GetBaseException().Message)
+                End Try
                 PrintKeys(type)
             Else
                 Dim addin As Object = Activator.CreateInstance(type)
