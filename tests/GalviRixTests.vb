@@ -84,7 +84,7 @@ Public Class GalviRixTests
     <Fact>
     Public Sub TheConfigurationListSkipsLinesWithoutAQuoteAndKeepsEmptyDescriptions()
         SwAddin.cad_run_cmd = session.File("cad_run.cmd", "#!/bin/sh", "printf 'Plain""\r\nno quote\r\n\r\nNamed""Its description' > ""$3""")
-        Process.Start("chmod", "+x " & SwAddin.cad_run_cmd).WaitForExit()
+        Process.Start("chmod", "+x """ & SwAddin.cad_run_cmd & """").WaitForExit()
         sw.NewDocument(swDocumentTypes_e.swDocPART)
         sw.RunCommand(1)
         Assert.Equal({"Default", "Plain", "Named"}, SwAddin.configNameArr)
@@ -145,11 +145,11 @@ Public Class GalviRixTests
     End Sub
 
     <Fact>
-    Public Sub SaveAsNamesLoseTheRepeatedExtensionAndAreLowerCased()
+    Public Sub SaveAsNamesLoseTheRepeatedExtensionAndKeepTheirCase()
         sw.NewDocument(swDocumentTypes_e.swDocASSEMBLY)
         addin.JT_FileSave("/Out/My.JT.Model.jt.jt")
-        Assert.Equal("/out/my.jt.model.jt", SwAddin.saveFileName)
+        Assert.Equal("/Out/My.JT.Model.jt", SwAddin.saveFileName)
         addin.PLMXML_FileSave("/out/Top.PLMXML.plmxml")
-        Assert.Equal("/out/top.plmxml", SwAddin.saveFileName)
+        Assert.Equal("/out/Top.plmxml", SwAddin.saveFileName)
     End Sub
 End Class

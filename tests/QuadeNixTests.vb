@@ -201,12 +201,12 @@ Public Class QuadeNixTests
 
     <Fact>
     Public Sub SaveAsTdpOfTheSourceUploadsTheCopiedModelAndEveryComponent()
-        Assert.Equal({"bolt.sldprt", "hinge.sldasm", "pin.sldprt", "plate.sldprt", "topAssy_top.sldasm"}, SaveAsTdp("SOURCE"))
+        Assert.Equal({"bolt.sldprt", "hinge.SLDASM", "pin.sldprt", "plate.sldprt", "topAssy_Top.SLDASM"}, SaveAsTdp("SOURCE"))
     End Sub
 
     <Fact>
     Public Sub SaveAsTdpOfTheIntermediateUploadsTheViewerFileReadWithMotion()
-        Assert.Equal({"top.vwr"}, SaveAsTdp("INTERMEDIATE"))
+        Assert.Equal({"Top.vwr"}, SaveAsTdp("INTERMEDIATE"))
         Using package As ZipArchive = ZipFile.OpenRead(Path.Combine(server, "uploads", "Common", "top.tdp"))
             Assert.Contains("read_motion", New StreamReader(package.Entries.Single().Open()).ReadLine())
         End Using
@@ -214,14 +214,14 @@ Public Class QuadeNixTests
 
     <Fact>
     Public Sub SaveAsTdpOfJtUploadsTheJtAndSaysThereAreNoMotionStudies()
-        Assert.Equal({"top.jt"}, SaveAsTdp("JT"))
+        Assert.Equal({"Top.jt"}, SaveAsTdp("JT"))
         Assert.Contains("No motion studies", sw.Messages)
     End Sub
 
     <Fact>
     Public Sub WithDeleteTdpOffTheUploadKeepsThePackageAndFolders()
         SwAddin.TS_TDP_DeleteTDP = 0
-        Assert.Equal({"top.vwr"}, SaveAsTdp("INTERMEDIATE"))
+        Assert.Equal({"Top.vwr"}, SaveAsTdp("INTERMEDIATE"))
         Assert.Equal({"top", "top.tdp", "top_IntermediateData"}, Directory.GetFileSystemEntries(Path.Combine(session.Folder, "out")).Select(Function(e) Path.GetFileName(e)).OrderBy(Function(n) n))
     End Sub
 

@@ -8,7 +8,7 @@ Imports SolidWorks.Interop.sldworks
 ''' </summary>
 Public Class Session
     Public ReadOnly Sw As New SldWorks
-    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "swtest" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "Sw Test " & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(Folder, "temp"))
@@ -26,13 +26,13 @@ Public Class Session
         Return fileName
     End Function
 
-    ''' <summary>An assembly top.sldasm of two parts and a sub-assembly of one part.</summary>
+    ''' <summary>An assembly Top.SLDASM of two parts and a sub-assembly of one part.</summary>
     Public Function Assembly() As String
         File("models/bolt.sldprt", "part")
         File("models/plate.sldprt", "part")
         File("models/sub/pin.sldprt", "part")
-        File("models/sub/hinge.sldasm", "pin.sldprt")
-        Return File("models/top.sldasm", "bolt.sldprt", "plate.sldprt", "sub/hinge.sldasm")
+        File("models/sub/hinge.SLDASM", "pin.sldprt")
+        Return File("models/Top.SLDASM", "bolt.sldprt", "plate.sldprt", "sub/hinge.SLDASM")
     End Function
 
     Public Function InTemp(ByVal name As String) As String

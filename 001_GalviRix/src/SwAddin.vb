@@ -242,7 +242,6 @@ Partial Public Class SwAddin
         'clean the file name:
         sFileName = Trim(Left(sFileName, Len(sFileName) - 1))
         sFileName = Trim(Left(sFileName, Len(sFileName) - Len(sFileExt)))
-        sFileName = LCase(sFileName)
 
         sFileExtPos = 0
         iStartPos = 1
@@ -300,7 +299,6 @@ Partial Public Class SwAddin
         'clean the file name:
         sFileName = Trim(Left(sFileName, Len(sFileName) - 1))
         sFileName = Trim(Left(sFileName, Len(sFileName) - Len(sFileExt)))
-        sFileName = LCase(sFileName)
         If (debug) Then
             iSwApp.SendMsgToUser("SwAddin PLMXML_FileSave sFileName " & sFileName)
         End If

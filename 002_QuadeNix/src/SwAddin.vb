@@ -280,7 +280,7 @@ Partial Public Class SwAddin
         swDocT = iSwApp.ActiveDoc
 
         If Not swDocT Is Nothing Then
-            docPathName = LCase(swDocT.GetPathName())
+            docPathName = swDocT.GetPathName()
             If docPathName = "" Then
                 Call TSC_UploadTdpToServer_disanostic_file_write("", "A brand new document cannot be converted, please save first.")
                 Call iSwApp.SendMsgToUser2("A brand new document cannot be converted, please save first.", CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
@@ -333,7 +333,7 @@ Partial Public Class SwAddin
 
                 Dim ModelType = ".sldasm"
 
-                searchPos = InStrRev(docPathName, ModelType)
+                searchPos = InStrRev(LCase(docPathName), ModelType)
                 Call TSC_UploadTdpToServer_disanostic_file_write("", "Pos " & searchPos.ToString & " Slash " & searchPos2.ToString)
 
                 intermediateFileName = pathbackwardslash & "topAssy_" & docFileName
