@@ -118,11 +118,13 @@ Public Class GalviRixTests
     End Sub
 
     <Fact>
-    Public Sub OpeningAPlmxmlClosesTheDocumentsAndOpensTheConvertedAssembly()
+    Public Sub OpeningAPlmxmlClosesTheSavedDocumentsAndOpensTheConvertedAssembly()
         Dim plmxml As String = session.File("in/gear.plmxml", "<PLMXML>", "<ProductInstance location=""/models/a.sldprt""/>", "<ProductInstance location=""/models/b.sldprt""/>", "</PLMXML>")
+        Dim unsaved As ModelDoc2 = sw.NewDocument(swDocumentTypes_e.swDocPART)
         sw.Open(session.File("models/bolt.sldprt", "part"))
         sw.Open(plmxml)
-        Dim assembly As AssemblyDoc = sw.Documents.Single()
+        Dim assembly As AssemblyDoc = sw.ActiveDoc
+        Assert.Equal({unsaved, assembly}, sw.Documents)
         Assert.Equal(session.InTemp("gear.sldasm"), assembly.GetPathName())
         Assert.Equal({"/models/a.sldprt", "/models/b.sldprt"}, CType(assembly.GetComponents(True), Object()).Select(Function(c) c.GetPathName()))
     End Sub

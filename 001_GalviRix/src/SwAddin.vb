@@ -398,9 +398,9 @@ Partial Public Class SwAddin
         cmdGroup.SmallMainIcon = iBmp.CreateFileFromResourceBitmap("GalviRix.MainIconSmall.bmp", thisAssembly)
         Dim iRet As Integer = swCommandItemType_e.swMenuItem Or swCommandItemType_e.swToolbarItem
 
-        cmdGroup.AddCommandItem2("SW->JT Options", -1, "SW->JT Options", "SW->JT Options", 0, "ShowPMP_SW_JT", "PMPEnable", 0, iRet)
+        Dim cmdIndex0 As Integer = cmdGroup.AddCommandItem2("SW->JT Options", -1, "SW->JT Options", "SW->JT Options", 0, "ShowPMP_SW_JT", "PMPEnable", 0, iRet)
 
-        cmdGroup.AddCommandItem2("JT->SW Options", -1, "JT->SW Options", "JT->SW Options", 0, "ShowPMP_JT_SW", "PMPEnable", 1, iRet)
+        Dim cmdIndex1 As Integer = cmdGroup.AddCommandItem2("JT->SW Options", -1, "JT->SW Options", "JT->SW Options", 0, "ShowPMP_JT_SW", "PMPEnable", 1, iRet)
 
         cmdGroup.HasToolbar = True
         cmdGroup.HasMenu = True
@@ -417,8 +417,8 @@ Partial Public Class SwAddin
                 tabMgr = iCmdMgr.AddCommandTab(nDocType, title)
                 Dim tabBox As CommandTabBox = tabMgr.AddCommandTabBox()
 
-                Dim cmdIDs(1) As Integer
-                Dim textType(1) As Integer
+                Dim cmdIDs(0) As Integer
+                Dim textType(0) As Integer
                 cmdIDs(0) = cmdGroup.ToolbarId
                 textType(0) = swCommandTabButtonTextDisplay_e.swCommandTabButton_TextHorizontal
                 tabBox.AddCommands(cmdIDs, textType)
@@ -426,7 +426,10 @@ Partial Public Class SwAddin
                 Dim tabBox2 As CommandTabBox = tabMgr.AddCommandTabBox()
                 cmdIDs = New Integer(1) {}
                 textType = New Integer(1) {}
+                cmdIDs(0) = cmdGroup.CommandID(cmdIndex0)
+                cmdIDs(1) = cmdGroup.CommandID(cmdIndex1)
                 textType(0) = swCommandTabButtonTextDisplay_e.swCommandTabButton_TextHorizontal
+                textType(1) = swCommandTabButtonTextDisplay_e.swCommandTabButton_TextHorizontal
                 tabBox2.AddCommands(cmdIDs, textType)
                 tabMgr.AddSeparator(tabBox2, cmdIDs(0))
             End If
@@ -754,7 +757,7 @@ Partial Public Class SwAddin
                 If (System.IO.File.Exists(ofName)) Then
                     Dim err = 0
                     Dim warn = 0
-                    iSwApp.CloseAllDocuments(True)
+                    iSwApp.CloseAllDocuments(False)
                     iSwApp.OpenDoc6(ofName, swDocumentTypes_e.swDocASSEMBLY, 1, "", err, warn)
                 End If
 

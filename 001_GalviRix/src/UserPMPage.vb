@@ -88,9 +88,8 @@ Public Class UserPMPage
                         p.StartInfo.WorkingDirectory = SwAddin.ts_inst_bin
                         p.Start()
                         System.Threading.Thread.Sleep(20)
-                        ' The wait is capped at 10 seconds. The file check further down runs
-                        ' whether or not the converter has finished.
-                        p.WaitForExit(10000)
+                        ' The list is read only after the converter has finished writing it.
+                        p.WaitForExit()
                         System.Threading.Thread.Sleep(20)
                         If SwAddin.debug Then
                             iSWApp.SendMsgToUser("process EC: [" + p.ExitCode.ToString() + "]")
@@ -208,7 +207,7 @@ Public Class UserPMPage
 
         ' The tab has to exist before the group box can be added to it.
         tab1 = ppage.AddTab(tab1ID, "Configurations", "", 0)
-        group1 = tab1.AddGroupBox(group1ID, "Configuration :", 0)
+        group1 = tab1.AddGroupBox(group1ID, "Configuration :", swAddGroupBoxOptions_e.swGroupBoxOptions_Visible)
         group1.Expanded = True
 
         controlType = 6  ' listbox

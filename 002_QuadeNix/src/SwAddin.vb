@@ -195,6 +195,8 @@ Partial Public Class SwAddin
 
         DetachEventHandlers()
 
+        Call TSC_UploadTdpToServer_disanostic_file_close()
+
         System.Runtime.InteropServices.Marshal.ReleaseComObject(iCmdMgr)
         iCmdMgr = Nothing
         System.Runtime.InteropServices.Marshal.ReleaseComObject(iSwApp)
@@ -646,7 +648,7 @@ Partial Public Class SwAddin
         outputfilename = System.Environment.GetEnvironmentVariable("APPDATA") + "\theorem\TSC_TDP_SolidWorks.config"
 
         If System.IO.File.Exists(outputfilename) Then
-            Dim diagnostic_file As StreamReader
+            Dim diagnostic_file As StreamReader = Nothing
             Try
                 diagnostic_file = My.Computer.FileSystem.OpenTextFileReader(outputfilename)
 
@@ -680,6 +682,7 @@ Partial Public Class SwAddin
                 Call TSC_UploadTdpToServer_disanostic_file_write("Debug", "TS_TDP_ServerUrl : " & outputfilename & " : " & TS_TDP_ServerUrl)
 
             Catch
+                If diagnostic_file IsNot Nothing Then diagnostic_file.Close()
                 Call TSC_UploadTdpToServer_disanostic_file_write("", "Failed to read " & outputfilename)
             End Try
         End If
@@ -688,7 +691,7 @@ Partial Public Class SwAddin
 
     Public Shared Sub TSC_UploadTdpToServer_PutServer()
         Dim outputfilename As String
-        Dim diagnostic_file As StreamWriter
+        Dim diagnostic_file As StreamWriter = Nothing
 
         Dim encryptor As Simple3Des = New Simple3Des("TSC_TDP_SolidWorks")
 
@@ -714,7 +717,7 @@ Partial Public Class SwAddin
             diagnostic_file.Close()
 
         Catch ex As Exception
-
+            If diagnostic_file IsNot Nothing Then diagnostic_file.Close()
         End Try
 
     End Sub
@@ -800,7 +803,7 @@ Partial Public Class SwAddin
 
         Dim menuToolbarOption As Integer = CInt(swCommandItemType_e.swMenuItem) Or CInt(swCommandItemType_e.swToolbarItem)
 
-        iCmdGroup.AddCommandItem2("SW->DaltaRia Options", -1, "SW->DaltaRia Options", "SW->DaltaRia Options", 0, "ShowTDP", "TMPEnable", 0, menuToolbarOption)
+        Dim cmdIndex0 As Integer = iCmdGroup.AddCommandItem2("SW->DaltaRia Options", -1, "SW->DaltaRia Options", "SW->DaltaRia Options", 0, "ShowTDP", "TMPEnable", 0, menuToolbarOption)
         iCmdGroup.HasToolbar = True
         iCmdGroup.HasMenu = True
         iCmdGroup.Activate()
@@ -812,8 +815,8 @@ Partial Public Class SwAddin
         Dim docType As Integer
         For Each docType In docTypes
             Dim cmdTabBox As ICommandTabBox
-            Dim cmdIDs(1) As Integer
-            Dim TextType(1) As Integer
+            Dim cmdIDs(0) As Integer
+            Dim TextType(0) As Integer
 
             cmdTab = iCmdMgr.GetCommandTab(docType, Title)
 
@@ -838,9 +841,10 @@ Partial Public Class SwAddin
 
                 'Add 2nd command group
                 Dim cmdTabBox5 As ICommandTabBox = cmdTab.AddCommandTabBox()
-                Dim cmdIDs1(1) As Integer
-                Dim TextType1(1) As Integer
+                Dim cmdIDs1(0) As Integer
+                Dim TextType1(0) As Integer
 
+                cmdIDs1(0) = iCmdGroup.CommandID(cmdIndex0)
                 TextType1(0) = CInt(swCommandTabButtonTextDisplay_e.swCommandTabButton_TextHorizontal)
                 cmdTabBox5.AddCommands(cmdIDs1, TextType1)
 
@@ -1068,6 +1072,8 @@ Partial Public Class SwAddin
         command_line = command_line & rootFile
         If TS_TDP_DeleteTDP Then
             command_line = command_line & """ deleterootfolder """
+        Else
+            command_line = command_line & """"""
         End If
         Call TSC_UploadTdpToServer_disanostic_file_write("", "command_line: " & command_line)
         If diagnostic_file_open = 1 Then

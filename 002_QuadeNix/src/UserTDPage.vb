@@ -104,17 +104,16 @@ Public Class UserTDPage
     Dim TS_TDP_NumConfigItems As Integer = 0
 
     ''' <summary>
-    ''' In VB the bound (3) is the upper index, so this holds four slots. Only 0 to 2 are filled,
-    ''' and the loops stop at TS_TDP_NumUploadTypes.
+    ''' In VB the bound (2) is the upper index, so this holds the three upload types, and the
+    ''' loops stop at TS_TDP_NumUploadTypes.
     ''' </summary>
-    Public Shared TS_TDP_UploadTypes(3) As String
+    Public Shared TS_TDP_UploadTypes(2) As String
     Dim TS_TDP_NumUploadTypes As Integer = 3
 
     ''' <summary>
-    ''' The bound 5 gives six slots. Only 0 to 4 are filled, and TS_TDP_NumConvTypes limits the
-    ''' loops.
+    ''' The bound 4 gives the five conversion types, and TS_TDP_NumConvTypes limits the loops.
     ''' </summary>
-    Public Shared TS_TDP_ConvTypes(5) As String
+    Public Shared TS_TDP_ConvTypes(4) As String
     Dim TS_TDP_NumConvTypes As Integer = 5
 
     Public Shared TS_TDP_OutputTypesName As New System.Collections.Generic.List(Of String)
@@ -221,7 +220,7 @@ Public Class UserTDPage
 
             Configuration_Tab = ppage.AddTab(Configuration_TabID, "Configurations", "", controlOptionsUpload)
 
-            Configuration_Group = Configuration_Tab.AddGroupBox(Configuration_GroupID, "Configuration :", controlOptionsUpload)
+            Configuration_Group = Configuration_Tab.AddGroupBox(Configuration_GroupID, "Configuration :", swAddGroupBoxOptions_e.swGroupBoxOptions_Visible)
             Configuration_Group.Expanded = True
 
             ' Read motion checkbox

@@ -57,6 +57,7 @@ Namespace Interop.sldworks
         Property HasToolbar As Boolean
         Property HasMenu As Boolean
         ReadOnly Property ToolbarId As Integer
+        ReadOnly Property CommandID(ByVal Index As Integer) As Integer
         Function AddCommandItem2(ByVal Name As String, ByVal Position As Integer, ByVal HintString As String, ByVal ToolTip As String, ByVal ImageListIndex As Integer, ByVal CallbackFunction As String, ByVal EnableMethod As String, ByVal UserID As Integer, ByVal MenuTBOption As Integer) As Integer
         Function Activate() As Boolean
     End Interface
@@ -74,6 +75,13 @@ Namespace Interop.sldworks
         Public Property HasToolbar As Boolean Implements ICommandGroup.HasToolbar
         Public Property HasMenu As Boolean Implements ICommandGroup.HasMenu
         Public Property ToolbarId As Integer Implements ICommandGroup.ToolbarId
+
+        ''' <summary>The ID of the item that AddCommandItem2 gave the index Index.</summary>
+        Public ReadOnly Property CommandID(ByVal Index As Integer) As Integer Implements ICommandGroup.CommandID
+            Get
+                Return ToolbarId * 100 + Index + 1
+            End Get
+        End Property
 
         Public Function AddCommandItem2(ByVal Name As String, ByVal Position As Integer, ByVal HintString As String, ByVal ToolTip As String, ByVal ImageListIndex As Integer, ByVal CallbackFunction As String, ByVal EnableMethod As String, ByVal UserID As Integer, ByVal MenuTBOption As Integer) As Integer Implements ICommandGroup.AddCommandItem2
             Items.Add(New CommandItem With {.Name = Name, .Callback = CallbackFunction, .EnableMethod = EnableMethod})

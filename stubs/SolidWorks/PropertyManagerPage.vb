@@ -27,8 +27,10 @@ Namespace Interop.sldworks
             Return New PropertyManagerPageTab(Me)
         End Function
 
+        ''' <summary>A control that a user sees: one in a group box added without the visible
+        ''' option is not shown.</summary>
         Public Function Control(ByVal id As Integer) As PropertyManagerPageControl
-            Dim found = Controls.Find(Function(c) c.Id = id)
+            Dim found = Controls.Find(Function(c) c.Id = id AndAlso c.Shown)
             If found Is Nothing Then Throw New ArgumentException("No control " & id)
             Return found
         End Function
@@ -67,7 +69,7 @@ Namespace Interop.sldworks
 
         Public Function Describe() As List(Of String)
             Dim lines As New List(Of String) From {"page: " & Title}
-            For Each c In Controls
+            For Each c In Controls.Where(Function(control) control.Shown)
                 lines.Add(String.Format("  {0,3} {1,-9} {2} {3}", c.Id, c.Kind, c.Caption, c.Value))
             Next
             Return lines
@@ -82,13 +84,14 @@ Namespace Interop.sldworks
         End Sub
 
         Public Function AddGroupBox(ByVal Id As Integer, ByVal Caption As String, ByVal Options As Integer) As PropertyManagerPageGroup
-            Return New PropertyManagerPageGroup(page)
+            Return New PropertyManagerPageGroup(page) With {.Visible = (Options And swAddGroupBoxOptions_e.swGroupBoxOptions_Visible) <> 0}
         End Function
     End Class
 
     Public Class PropertyManagerPageGroup
         Private ReadOnly page As PropertyManagerPage2
         Public Property Expanded As Boolean
+        Public Visible As Boolean
 
         Friend Sub New(ByVal page As PropertyManagerPage2)
             Me.page = page
@@ -107,6 +110,7 @@ Namespace Interop.sldworks
             End Select
             c.Id = Id
             c.Caption = Caption
+            c.Shown = Visible
             page.Controls.Add(c)
             Return c
         End Function
@@ -115,6 +119,7 @@ Namespace Interop.sldworks
     Public MustInherit Class PropertyManagerPageControl
         Public Id As Integer
         Public Caption As String
+        Public Shown As Boolean
         Public ReadOnly Property Kind As String
             Get
                 Return Me.GetType().Name.Substring("PropertyManagerPage".Length).ToLower()
@@ -164,7 +169,7 @@ Namespace Interop.sldworks
                 Items.Add(Texts)
             Else
                 For Each text As String In Texts
-                    If text IsNot Nothing Then Items.Add(text)
+                    Items.Add(text)
                 Next
             End If
         End Sub

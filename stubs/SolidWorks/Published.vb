@@ -75,6 +75,10 @@ Namespace Interop.swconst
         swControlOptions_Visible = 1
         swControlOptions_Enabled = 2
     End Enum
+
+    Public Enum swAddGroupBoxOptions_e
+        swGroupBoxOptions_Visible = 4
+    End Enum
 End Namespace
 
 Namespace Interop.swmotionstudy

@@ -97,10 +97,13 @@ Namespace Interop.sldworks
             Return doc
         End Function
 
+        ''' <summary>A document that was never saved counts as unsaved: it stays open unless
+        ''' IncludeUnsaved is given.</summary>
         Public Function CloseAllDocuments(ByVal IncludeUnsaved As Boolean) As Boolean
-            While active IsNot Nothing
+            For Each doc In Documents.Where(Function(d) IncludeUnsaved OrElse d.GetPathName() <> "").ToList()
+                Activate(doc)
                 CloseDoc()
-            End While
+            Next
             Return True
         End Function
 #End Region
