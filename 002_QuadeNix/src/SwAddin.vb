@@ -195,7 +195,7 @@ Partial Public Class SwAddin
 
         DetachEventHandlers()
 
-        Call TSC_UploadTdpToServer_disanostic_file_close()
+        Call TSC_UploadTdpToServer_diagnostic_file_close()
 
         System.Runtime.InteropServices.Marshal.ReleaseComObject(iCmdMgr)
         iCmdMgr = Nothing
@@ -210,7 +210,7 @@ Partial Public Class SwAddin
     End Function
 #End Region
 
-    Public Sub TSC_UploadTdpToServer_disanostic_file_open()
+    Public Sub TSC_UploadTdpToServer_diagnostic_file_open()
         Dim diagnostic_file_name As String
         diagnostic_file_name = System.Environment.GetEnvironmentVariable("TEMP")
         diagnostic_file_name = diagnostic_file_name & "\\theorem_diagnostic_solidworks_uploader_"
@@ -228,9 +228,9 @@ Partial Public Class SwAddin
 
     End Sub
 
-    Public Sub TSC_UploadTdpToServer_disanostic_file_write(ByVal debug As String, ByVal line As String)
+    Public Sub TSC_UploadTdpToServer_diagnostic_file_write(ByVal debug As String, ByVal line As String)
         If diagnostic_file_open = 0 Then
-            TSC_UploadTdpToServer_disanostic_file_open()
+            TSC_UploadTdpToServer_diagnostic_file_open()
         End If
         If diagnostic_file_open = 1 Then
             If Not String.IsNullOrEmpty(debug) Then
@@ -244,7 +244,7 @@ Partial Public Class SwAddin
 
     End Sub
 
-    Public Sub TSC_UploadTdpToServer_disanostic_file_close()
+    Public Sub TSC_UploadTdpToServer_diagnostic_file_close()
         If diagnostic_file_open = 1 Then
             Call diagnostic_file.Close()
             diagnostic_file_open = 0
@@ -261,10 +261,10 @@ Partial Public Class SwAddin
         Call ParseFilename(sFileName)
 
         If diagnostic_file_open = 0 Then
-            TSC_UploadTdpToServer_disanostic_file_open()
+            TSC_UploadTdpToServer_diagnostic_file_open()
         End If
 
-        TSC_UploadTdpToServer_disanostic_file_write("", "sFileName " & sFileName)
+        TSC_UploadTdpToServer_diagnostic_file_write("", "sFileName " & sFileName)
 
         Dim swDocT As ModelDoc2
 
@@ -284,7 +284,7 @@ Partial Public Class SwAddin
         If Not swDocT Is Nothing Then
             docPathName = swDocT.GetPathName()
             If docPathName = "" Then
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "A brand new document cannot be converted, please save first.")
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "A brand new document cannot be converted, please save first.")
                 Call iSwApp.SendMsgToUser2("A brand new document cannot be converted, please save first.", CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
             Else
 
@@ -294,7 +294,7 @@ Partial Public Class SwAddin
                 Dim TmpPath As String
                 TmpPath = assmFolderOutPathName & System.IO.Path.DirectorySeparatorChar
 
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "Outputdir " & Chr(34) & TmpPath & Chr(34))
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "Outputdir " & Chr(34) & TmpPath & Chr(34))
                 If System.IO.Directory.Exists(TmpPath) Then
                     Delete_Directory(assmFolderOutPathName)
                 End If
@@ -336,7 +336,7 @@ Partial Public Class SwAddin
                 Dim ModelType = ".sldasm"
 
                 searchPos = InStrRev(LCase(docPathName), ModelType)
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "Pos " & searchPos.ToString & " Slash " & searchPos2.ToString)
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "Pos " & searchPos.ToString & " Slash " & searchPos2.ToString)
 
                 intermediateFileName = pathbackwardslash & "topAssy_" & docFileName
                 finalFileName = TmpPath & outputfilename & "vwr"
@@ -345,14 +345,14 @@ Partial Public Class SwAddin
                 If searchPos > searchPos2 Then
                     'This is an assembly
 
-                    Call TSC_UploadTdpToServer_disanostic_file_write("", "Active Document is Assembly")
+                    Call TSC_UploadTdpToServer_diagnostic_file_write("", "Active Document is Assembly")
                     If TS_TDP_Copy Then
 
-                        Call TSC_UploadTdpToServer_disanostic_file_write("", "CopyFile " & docPathName & " " & intermediateFileName)
+                        Call TSC_UploadTdpToServer_diagnostic_file_write("", "CopyFile " & docPathName & " " & intermediateFileName)
                         My.Computer.FileSystem.CopyFile(docPathName, intermediateFileName, False)
 
                         If System.IO.File.Exists(intermediateFileName) Then
-                            Call TSC_UploadTdpToServer_disanostic_file_write("", "Copyied File " & intermediateFileName)
+                            Call TSC_UploadTdpToServer_diagnostic_file_write("", "Copyied File " & intermediateFileName)
                             Dim swAssy As AssemblyDoc
                             swAssy = swDocT
                             Dim numComps As Integer, vComponents As Object
@@ -364,11 +364,11 @@ Partial Public Class SwAddin
                             For i = 0 To numComps - 1
                                 swComp = vComponents(i)
                                 Dim CompFileName = swComp.GetPathName
-                                Call TSC_UploadTdpToServer_disanostic_file_write("", "CompFilePathName " & i.ToString & " " & CompFileName)
+                                Call TSC_UploadTdpToServer_diagnostic_file_write("", "CompFilePathName " & i.ToString & " " & CompFileName)
                                 Try
                                     Call TSC_ProcessAssembly(pathbackwardslash, swComp)
                                 Catch ex As Exception
-                                    Call TSC_UploadTdpToServer_disanostic_file_write("", "Error:  TDP_FileSave Subpart " & CompFileName & ex.Message)
+                                    Call TSC_UploadTdpToServer_diagnostic_file_write("", "Error:  TDP_FileSave Subpart " & CompFileName & ex.Message)
                                     Call iSwApp.SendMsgToUser2("Error: TDP_FileSave Subpart " & CompFileName & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
                                 End Try
                             Next
@@ -377,7 +377,7 @@ Partial Public Class SwAddin
                             End If
                             Call TSC_UploadTdpToServer(sFileName, assmFolderOutPathName, intermediateFileName, finalFileName, jt_finalFileName)
                         Else
-                            Call TSC_UploadTdpToServer_disanostic_file_write("", "Failed to copy Document")
+                            Call TSC_UploadTdpToServer_diagnostic_file_write("", "Failed to copy Document")
                             Call iSwApp.SendMsgToUser2("Failed to copy Document", CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
                         End If
                     Else
@@ -385,7 +385,7 @@ Partial Public Class SwAddin
                     End If
                 Else
                     'Process the part
-                    Call TSC_UploadTdpToServer_disanostic_file_write("", "Active Document is Model")
+                    Call TSC_UploadTdpToServer_diagnostic_file_write("", "Active Document is Model")
 
                     Call My.Computer.FileSystem.CopyFile(docPathName, intermediateFileName, False)
 
@@ -410,11 +410,11 @@ Partial Public Class SwAddin
         finishtimestamp = Now
 
         Dim result As TimeSpan = finishtimestamp.Subtract(starttimestamp)
-        Call TSC_UploadTdpToServer_disanostic_file_write("", "Elapsed time: " & result.TotalSeconds.ToString("0.000000") & " secs")
+        Call TSC_UploadTdpToServer_diagnostic_file_write("", "Elapsed time: " & result.TotalSeconds.ToString("0.000000") & " secs")
         If Not String.IsNullOrEmpty(TS_TDP_DiagnosticRequired) Then
             Call iSwApp.SendMsgToUser2("Elapsed time " & result.TotalSeconds.ToString("0.000000") & " secs", CInt(swMessageBoxIcon_e.swMbInformation), CInt(swMessageBoxBtn_e.swMbOk))
         End If
-        Call TSC_UploadTdpToServer_disanostic_file_close()
+        Call TSC_UploadTdpToServer_diagnostic_file_close()
     End Sub
 
     Public Sub ParseFilename(ByRef sFileName As String)
@@ -466,7 +466,7 @@ Partial Public Class SwAddin
         Dim outputfilename As String = tmpPath + FileName
 
         If Not System.IO.File.Exists(outputfilename) Then
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "CopyFile " & docPathName & " " & outputfilename)
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "CopyFile " & docPathName & " " & outputfilename)
             My.Computer.FileSystem.CopyFile(docPathName, outputfilename, False)
             If Not System.IO.File.Exists(outputfilename) Then
                 Call iSwApp.SendMsgToUser2("Failed to copy Document", CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
@@ -475,7 +475,7 @@ Partial Public Class SwAddin
             searchPos = Len(docPathName) - InStrRev(docPathName, ".") + 1
 
             If String.Compare(LCase(Right(FileName, searchPos)), ".sldasm") = 0 Then
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "sldasm " & docPathName)
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "sldasm " & docPathName)
                 Dim newComN As Object
                 Dim iChild2 As Long
 
@@ -484,17 +484,17 @@ Partial Public Class SwAddin
                     Dim childComp As Component2 = newComN(iChild2)
                     'Get the filename without the path
                     Dim subFileName As String = childComp.GetPathName
-                    Call TSC_UploadTdpToServer_disanostic_file_write("", "SubFilePathName " & subFileName)
+                    Call TSC_UploadTdpToServer_diagnostic_file_write("", "SubFilePathName " & subFileName)
                     Try
                         Call TSC_ProcessAssembly(tmpPath, childComp)
                     Catch ex As Exception
-                        Call TSC_UploadTdpToServer_disanostic_file_write("", "TSC_ProcessAssembly " & subFileName & ex.Message)
+                        Call TSC_UploadTdpToServer_diagnostic_file_write("", "TSC_ProcessAssembly " & subFileName & ex.Message)
                         Call iSwApp.SendMsgToUser2("TSC_ProcessAssembly " & subFileName & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
                     End Try
                 Next
             End If
         Else
-            Call TSC_UploadTdpToServer_disanostic_file_write("", outputfilename & "Exists")
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", outputfilename & "Exists")
         End If
 
     End Sub
@@ -502,16 +502,16 @@ Partial Public Class SwAddin
 
     Public Sub TSC_UploadTdpToServer(ByVal outputfilename As String, ByVal outputPath As String, ByVal rootFile As String, ByVal intermediateFileName As String, ByVal finalFileName As String)
 
-        Call TSC_UploadTdpToServer_disanostic_file_write("", "outputfilename " & outputfilename)
-        Call TSC_UploadTdpToServer_disanostic_file_write("", "outputPath     " & outputPath)
-        Call TSC_UploadTdpToServer_disanostic_file_write("", "rootFile       " & rootFile)
+        Call TSC_UploadTdpToServer_diagnostic_file_write("", "outputfilename " & outputfilename)
+        Call TSC_UploadTdpToServer_diagnostic_file_write("", "outputPath     " & outputPath)
+        Call TSC_UploadTdpToServer_diagnostic_file_write("", "rootFile       " & rootFile)
 
         If ts_inst = "" Then
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "TS_INST not defined")
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "TS_INST not defined")
             Call iSwApp.SendMsgToUser2("TS_INST not defined", CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
             Return
         End If
-        Call TSC_UploadTdpToServer_disanostic_file_write("", "TS_INST: [" + ts_inst + "]")
+        Call TSC_UploadTdpToServer_diagnostic_file_write("", "TS_INST: [" + ts_inst + "]")
 
         If TS_TDP_ServerUrl = "" Then
             TS_TDP_ServerUrl = get_TSENV_var("TS_TDP_ServerUrl")
@@ -531,18 +531,18 @@ Partial Public Class SwAddin
         Dim UploadTdpToServer As String
 
         If TS_TDP_ServerUrl = "" Then
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "TS_TDP_ServerUrl not defined using UploadTdpToServer.cmd")
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "TS_TDP_ServerUrl not defined using UploadTdpToServer.cmd")
             UploadTdpToServer = "UploadTdpToServer.cmd"
         Else
             UploadTdpToServer = "UploadTdpToServer.exe"
         End If
 
         If Not System.IO.File.Exists(ts_inst_bin & UploadTdpToServer) Then
-            Call TSC_UploadTdpToServer_disanostic_file_write("", UploadTdpToServer & " not exist")
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", UploadTdpToServer & " not exist")
             ts_inst = System.Environment.GetEnvironmentVariable("TS_INST")
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "ts_inst " & ts_inst)
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "ts_inst " & ts_inst)
             If ts_inst = "" Then
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "TS_INST not defined")
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "TS_INST not defined")
             Else
                 If InStrRev(ts_inst, "\") <> Len(ts_inst) Then
                     ts_inst = ts_inst & "\"
@@ -552,8 +552,8 @@ Partial Public Class SwAddin
         End If
 
         If System.IO.File.Exists(ts_inst_bin & "\" & UploadTdpToServer) Then
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "UploadTdpToServer " & UploadTdpToServer)
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "Upload Type " & TS_TDP_UploadType)
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "UploadTdpToServer " & UploadTdpToServer)
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "Upload Type " & TS_TDP_UploadType)
 
             If TS_TDP_UploadType = "SOURCE" Then
                 If Create_TDP(ts_inst_bin, UploadTdpToServer, outputfilename, outputPath, rootFile) Then
@@ -585,16 +585,16 @@ Partial Public Class SwAddin
         End If
 
         If ts_inst = "" Then
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "TS_INST not defined")
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "TS_INST not defined")
             Call iSwApp.SendMsgToUser2("TS_INST not defined", CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
             Return
         End If
-        Call TSC_UploadTdpToServer_disanostic_file_write("", "TS_INST: [" + ts_inst + "]")
+        Call TSC_UploadTdpToServer_diagnostic_file_write("", "TS_INST: [" + ts_inst + "]")
 
-        Call TSC_UploadTdpToServer_disanostic_file_write("debug", "GetProjectsAndConfigs TS_TDP_ServerUrl: 1 [" & TS_TDP_ServerUrl & "]")
+        Call TSC_UploadTdpToServer_diagnostic_file_write("debug", "GetProjectsAndConfigs TS_TDP_ServerUrl: 1 [" & TS_TDP_ServerUrl & "]")
         If TS_TDP_ServerUrl = "" Then
             TS_TDP_ServerUrl = get_TSENV_var("TS_TDP_ServerUrl")
-            Call TSC_UploadTdpToServer_disanostic_file_write("debug", "GetProjectsAndConfigs TS_TDP_ServerUrl: 1 [" & TS_TDP_ServerUrl & "]")
+            Call TSC_UploadTdpToServer_diagnostic_file_write("debug", "GetProjectsAndConfigs TS_TDP_ServerUrl: 1 [" & TS_TDP_ServerUrl & "]")
         End If
         If TS_TDP_UserEmail = "" Then
             TS_TDP_UserEmail = get_TSENV_var("TS_TDP_UserEmail")
@@ -606,21 +606,21 @@ Partial Public Class SwAddin
             Call TSC_UploadTdpToServer_GetServer()
         End If
 
-        Call TSC_UploadTdpToServer_disanostic_file_write("debug", "GetProjectsAndConfigs TS_TDP_ServerUrl: 3 [" & TS_TDP_ServerUrl & "]")
+        Call TSC_UploadTdpToServer_diagnostic_file_write("debug", "GetProjectsAndConfigs TS_TDP_ServerUrl: 3 [" & TS_TDP_ServerUrl & "]")
         If TS_TDP_ServerUrl = "" Then
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "TS_TDP_ServerUrl not defined using UploadTdpToServer.cmd")
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "TS_TDP_ServerUrl not defined using UploadTdpToServer.cmd")
             UploadTdpToServer = "UploadTdpToServer.cmd"
         Else
             UploadTdpToServer = "UploadTdpToServer.exe"
         End If
 
         If Not System.IO.File.Exists(ts_inst_bin & UploadTdpToServer) Then
-            Call TSC_UploadTdpToServer_disanostic_file_write("", UploadTdpToServer & " not exist")
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", UploadTdpToServer & " not exist")
             ts_inst = System.Environment.GetEnvironmentVariable("TS_INST")
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "ts_inst " & ts_inst)
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "ts_inst " & ts_inst)
 
             If ts_inst = "" Then
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "TS_INST not defined")
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "TS_INST not defined")
             Else
                 If InStrRev(ts_inst, "\") <> Len(ts_inst) Then
                     ts_inst = ts_inst & "\"
@@ -631,8 +631,8 @@ Partial Public Class SwAddin
 
         If System.IO.File.Exists(ts_inst_bin & "\" & UploadTdpToServer) Then
             If TS_TDP_ServerUrl <> "" Then
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "UploadTdpToServer " & UploadTdpToServer)
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "Upload Type " & TS_TDP_UploadType)
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "UploadTdpToServer " & UploadTdpToServer)
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "Upload Type " & TS_TDP_UploadType)
                 Call GetProjects_TDP()
                 Call GetConfigs_TDP()
                 Call GetOutputTypes_TDP()
@@ -679,11 +679,11 @@ Partial Public Class SwAddin
                 End Try
 
                 Call diagnostic_file.Close()
-                Call TSC_UploadTdpToServer_disanostic_file_write("Debug", "TS_TDP_ServerUrl : " & outputfilename & " : " & TS_TDP_ServerUrl)
+                Call TSC_UploadTdpToServer_diagnostic_file_write("Debug", "TS_TDP_ServerUrl : " & outputfilename & " : " & TS_TDP_ServerUrl)
 
             Catch
                 If diagnostic_file IsNot Nothing Then diagnostic_file.Close()
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "Failed to read " & outputfilename)
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "Failed to read " & outputfilename)
             End Try
         End If
 
@@ -739,7 +739,7 @@ Partial Public Class SwAddin
                                      swDocumentTypes_e.swDocPART}
 
         Dim rVal As Integer
-        Call TSC_UploadTdpToServer_disanostic_file_write("Debug", "AddCommandMgr")
+        Call TSC_UploadTdpToServer_diagnostic_file_write("Debug", "AddCommandMgr")
 
         ts_inst = System.Reflection.Assembly.GetExecutingAssembly.CodeBase
         ts_inst = New Uri(ts_inst).AbsolutePath
@@ -756,7 +756,7 @@ Partial Public Class SwAddin
 
             If TS_TDP_ServerUrl = "" Then
                 TS_TDP_ServerUrl = get_TSENV_var("TS_TDP_ServerUrl")
-                Call TSC_UploadTdpToServer_disanostic_file_write("Debug", "TS_TDP_ServerUrl : " & TS_TDP_ServerUrl)
+                Call TSC_UploadTdpToServer_diagnostic_file_write("Debug", "TS_TDP_ServerUrl : " & TS_TDP_ServerUrl)
                 TS_TDP_UserEmail = get_TSENV_var("TS_TDP_UserEmail")
                 TS_TDP_UserPassword = get_TSENV_var("TS_TDP_UserPassword")
 
@@ -919,7 +919,7 @@ Partial Public Class SwAddin
             End If
             command_line = command_line & """ "
 
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "Run_To_VWR command_line: " & command_line)
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "Run_To_VWR command_line: " & command_line)
 
             If diagnostic_file_open = 1 Then
                 Call diagnostic_file.Flush()
@@ -934,7 +934,7 @@ Partial Public Class SwAddin
                 addproduct.StartInfo.WorkingDirectory = ts_inst_bin
                 addproduct.Start()
                 addproduct.WaitForExit()
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "Run_To_VWR WaitForExit")
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "Run_To_VWR WaitForExit")
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
                 End If
@@ -974,7 +974,7 @@ Partial Public Class SwAddin
                 MotionStudy = swModel.Extension.GetMotionStudyManager()
                 If MotionStudy Is Nothing Then
                     Call iSwApp.SendMsgToUser2("unable to access MotionStudyManager", CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
-                    Call TSC_UploadTdpToServer_disanostic_file_write("", "MotionStudyManager not available")
+                    Call TSC_UploadTdpToServer_diagnostic_file_write("", "MotionStudyManager not available")
                 Else
                     Dim numstudies As Integer
                     numstudies = MotionStudy.GetMotionStudyCount()
@@ -989,7 +989,7 @@ Partial Public Class SwAddin
             End If
             command_line = command_line & """ "
 
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "Run_To_JT command_line: " & command_line)
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "Run_To_JT command_line: " & command_line)
 
             If diagnostic_file_open = 1 Then
                 Call diagnostic_file.Flush()
@@ -1002,7 +1002,7 @@ Partial Public Class SwAddin
                 addproduct.StartInfo.WorkingDirectory = ts_inst_bin
                 addproduct.Start()
                 addproduct.WaitForExit()
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "Run_To_JT WaitForExit")
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "Run_To_JT WaitForExit")
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
                 End If
@@ -1041,7 +1041,7 @@ Partial Public Class SwAddin
                 addproduct.StartInfo.WorkingDirectory = ts_inst_bin
                 addproduct.Start()
                 addproduct.WaitForExit()
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "call cmd " & command_line)
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "call cmd " & command_line)
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
                 End If
@@ -1052,7 +1052,7 @@ Partial Public Class SwAddin
                 Call iSwApp.SendMsgToUser2("Delete_Directory " & command_line & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
             End Try
         Else
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "Path Doesnt exist " & Path)
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "Path Doesnt exist " & Path)
         End If
     End Function
 
@@ -1075,7 +1075,7 @@ Partial Public Class SwAddin
         Else
             command_line = command_line & """"""
         End If
-        Call TSC_UploadTdpToServer_disanostic_file_write("", "command_line: " & command_line)
+        Call TSC_UploadTdpToServer_diagnostic_file_write("", "command_line: " & command_line)
         If diagnostic_file_open = 1 Then
             Call diagnostic_file.Flush()
         End If
@@ -1088,7 +1088,7 @@ Partial Public Class SwAddin
             addproduct.StartInfo.WorkingDirectory = ts_inst_bin
             addproduct.Start()
             addproduct.WaitForExit()
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "Create_TDP WaitForExit")
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "Create_TDP WaitForExit")
             If diagnostic_file_open = 1 Then
                 Call diagnostic_file.Flush()
             End If
@@ -1157,7 +1157,7 @@ Partial Public Class SwAddin
                 End If
 
             Else
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "TS_TDP_ProjectId not defined defaulting to " & TS_TDP_DefaultFolder)
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "TS_TDP_ProjectId not defined defaulting to " & TS_TDP_DefaultFolder)
                 project = TS_TDP_DefaultFolder
             End If
 
@@ -1202,7 +1202,7 @@ Partial Public Class SwAddin
                 addproduct.StartInfo.FileName = "cmd.exe"
                 addproduct.StartInfo.Arguments = command_line
                 addproduct.StartInfo.WorkingDirectory = ts_inst_bin
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "command_line: " & command_line_print)
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "command_line: " & command_line_print)
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
                 End If
@@ -1270,7 +1270,7 @@ Partial Public Class SwAddin
             End If
 
 
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "command_line: " & command_lineD)
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "command_line: " & command_lineD)
             If diagnostic_file_open = 1 Then
                 Call diagnostic_file.Flush()
             End If
@@ -1283,7 +1283,7 @@ Partial Public Class SwAddin
                 addproduct.StartInfo.WorkingDirectory = ts_inst_bin
                 addproduct.Start()
                 addproduct.WaitForExit()
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "GetProjects_TDP WaitForExit")
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "GetProjects_TDP WaitForExit")
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
                 End If
@@ -1436,7 +1436,7 @@ Partial Public Class SwAddin
                 Call System.IO.File.Delete(outputfilename)
             End If
 
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "command_line: " & command_lineD)
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "command_line: " & command_lineD)
             If diagnostic_file_open = 1 Then
                 Call diagnostic_file.Flush()
             End If
@@ -1449,7 +1449,7 @@ Partial Public Class SwAddin
                 addproduct.StartInfo.WorkingDirectory = ts_inst_bin
                 addproduct.Start()
                 addproduct.WaitForExit()
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "GetConfigs_TDP WaitForExit")
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "GetConfigs_TDP WaitForExit")
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
                 End If
@@ -1557,7 +1557,7 @@ Partial Public Class SwAddin
                 Call System.IO.File.Delete(outputfilename)
             End If
 
-            Call TSC_UploadTdpToServer_disanostic_file_write("", "command_line: " & command_lineD)
+            Call TSC_UploadTdpToServer_diagnostic_file_write("", "command_line: " & command_lineD)
             If diagnostic_file_open = 1 Then
                 Call diagnostic_file.Flush()
             End If
@@ -1570,7 +1570,7 @@ Partial Public Class SwAddin
                 addproduct.StartInfo.WorkingDirectory = ts_inst_bin
                 addproduct.Start()
                 addproduct.WaitForExit()
-                Call TSC_UploadTdpToServer_disanostic_file_write("", "GetoutputTypes_TDP WaitForExit")
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "GetoutputTypes_TDP WaitForExit")
 
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
@@ -1763,13 +1763,13 @@ Partial Public Class SwAddin
         If InStr(variable, "Password", CompareMethod.Text) > 0 AndAlso Not String.IsNullOrEmpty(logValue) Then
             logValue = "********"
         End If
-        Call TSC_UploadTdpToServer_disanostic_file_write("Debug", "get_TSENV_var 1 " & variable & " : " & logValue)
+        Call TSC_UploadTdpToServer_diagnostic_file_write("Debug", "get_TSENV_var 1 " & variable & " : " & logValue)
         If get_TSENV_var = "" AndAlso ts_inst <> "" Then
             If System.IO.File.Exists(ts_inst & "\ts_env.bat") Then
                 fileReader = My.Computer.FileSystem.ReadAllText(ts_inst & "\ts_env.bat")
                 If TS_TDP_DebugTS_ENV = 1 Then
-                    Call TSC_UploadTdpToServer_disanostic_file_write("Debug", "TS_INST " & ts_inst)
-                    Call TSC_UploadTdpToServer_disanostic_file_write("Debug", "fileReader " & fileReader)
+                    Call TSC_UploadTdpToServer_diagnostic_file_write("Debug", "TS_INST " & ts_inst)
+                    Call TSC_UploadTdpToServer_diagnostic_file_write("Debug", "fileReader " & fileReader)
                     TS_TDP_DebugTS_ENV = 0
                 End If
                 EqualText = "="
@@ -1823,7 +1823,7 @@ Partial Public Class SwAddin
         If InStr(variable, "Password", CompareMethod.Text) > 0 AndAlso Not String.IsNullOrEmpty(logValue) Then
             logValue = "********"
         End If
-        Call TSC_UploadTdpToServer_disanostic_file_write("Debug", "get_TSENV_var 1 " & variable & " : " & logValue)
+        Call TSC_UploadTdpToServer_diagnostic_file_write("Debug", "get_TSENV_var 1 " & variable & " : " & logValue)
 
     End Function
 
