@@ -925,15 +925,15 @@ Partial Public Class SwAddin
                 Call diagnostic_file.Flush()
             End If
 
-            Dim addproduct As New Process
+            Dim theProc As New Process
             Try
 
-                addproduct.StartInfo.UseShellExecute = False
-                addproduct.StartInfo.FileName = "cmd.exe"
-                addproduct.StartInfo.Arguments = command_line
-                addproduct.StartInfo.WorkingDirectory = ts_inst_bin
-                addproduct.Start()
-                addproduct.WaitForExit()
+                theProc.StartInfo.UseShellExecute = False
+                theProc.StartInfo.FileName = "cmd.exe"
+                theProc.StartInfo.Arguments = command_line
+                theProc.StartInfo.WorkingDirectory = ts_inst_bin
+                theProc.Start()
+                theProc.WaitForExit()
                 Call TSC_UploadTdpToServer_diagnostic_file_write("", "Run_To_VWR WaitForExit")
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
@@ -942,7 +942,7 @@ Partial Public Class SwAddin
                     Run_To_VWR = True
                 End If
             Catch ex As Exception
-                Call iSwApp.SendMsgToUser2("Run_To_VWR Run_To_VWR " & addproduct.StartInfo.WorkingDirectory & addproduct.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
+                Call iSwApp.SendMsgToUser2("Run_To_VWR Run_To_VWR " & theProc.StartInfo.WorkingDirectory & theProc.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
             End Try
 
         Else
@@ -994,14 +994,14 @@ Partial Public Class SwAddin
             If diagnostic_file_open = 1 Then
                 Call diagnostic_file.Flush()
             End If
-            Dim addproduct As New Process
+            Dim theProc As New Process
             Try
-                addproduct.StartInfo.UseShellExecute = False
-                addproduct.StartInfo.FileName = "cmd.exe"
-                addproduct.StartInfo.Arguments = command_line
-                addproduct.StartInfo.WorkingDirectory = ts_inst_bin
-                addproduct.Start()
-                addproduct.WaitForExit()
+                theProc.StartInfo.UseShellExecute = False
+                theProc.StartInfo.FileName = "cmd.exe"
+                theProc.StartInfo.Arguments = command_line
+                theProc.StartInfo.WorkingDirectory = ts_inst_bin
+                theProc.Start()
+                theProc.WaitForExit()
                 Call TSC_UploadTdpToServer_diagnostic_file_write("", "Run_To_JT WaitForExit")
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
@@ -1010,7 +1010,7 @@ Partial Public Class SwAddin
                     Run_To_JT = True
                 End If
             Catch ex As Exception
-                Call iSwApp.SendMsgToUser2("Run_To_JT " & addproduct.StartInfo.WorkingDirectory & addproduct.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
+                Call iSwApp.SendMsgToUser2("Run_To_JT " & theProc.StartInfo.WorkingDirectory & theProc.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
             End Try
 
         Else
@@ -1033,14 +1033,14 @@ Partial Public Class SwAddin
                 command_line = command_line & Path
             End If
             command_line = command_line & """"
-            Dim addproduct As New Process
+            Dim theProc As New Process
             Try
-                addproduct.StartInfo.UseShellExecute = False
-                addproduct.StartInfo.FileName = "cmd.exe"
-                addproduct.StartInfo.Arguments = command_line
-                addproduct.StartInfo.WorkingDirectory = ts_inst_bin
-                addproduct.Start()
-                addproduct.WaitForExit()
+                theProc.StartInfo.UseShellExecute = False
+                theProc.StartInfo.FileName = "cmd.exe"
+                theProc.StartInfo.Arguments = command_line
+                theProc.StartInfo.WorkingDirectory = ts_inst_bin
+                theProc.Start()
+                theProc.WaitForExit()
                 Call TSC_UploadTdpToServer_diagnostic_file_write("", "call cmd " & command_line)
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
@@ -1080,14 +1080,14 @@ Partial Public Class SwAddin
             Call diagnostic_file.Flush()
         End If
 
-        Dim addproduct As New Process
+        Dim theProc As New Process
         Try
-            addproduct.StartInfo.UseShellExecute = False
-            addproduct.StartInfo.FileName = "cmd.exe"
-            addproduct.StartInfo.Arguments = command_line
-            addproduct.StartInfo.WorkingDirectory = ts_inst_bin
-            addproduct.Start()
-            addproduct.WaitForExit()
+            theProc.StartInfo.UseShellExecute = False
+            theProc.StartInfo.FileName = "cmd.exe"
+            theProc.StartInfo.Arguments = command_line
+            theProc.StartInfo.WorkingDirectory = ts_inst_bin
+            theProc.Start()
+            theProc.WaitForExit()
             Call TSC_UploadTdpToServer_diagnostic_file_write("", "Create_TDP WaitForExit")
             If diagnostic_file_open = 1 Then
                 Call diagnostic_file.Flush()
@@ -1095,7 +1095,7 @@ Partial Public Class SwAddin
 
             Create_TDP = True
         Catch ex As Exception
-            Call iSwApp.SendMsgToUser2("createtdp " & addproduct.StartInfo.WorkingDirectory & addproduct.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
+            Call iSwApp.SendMsgToUser2("createtdp " & theProc.StartInfo.WorkingDirectory & theProc.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
         End Try
     End Function
 
@@ -1195,21 +1195,21 @@ Partial Public Class SwAddin
             command_line = command_line & """"
             command_line_print = command_line_print & """"
 
-            Dim addproduct As New Process
+            Dim theProc As New Process
             Try
 
-                addproduct.StartInfo.UseShellExecute = False
-                addproduct.StartInfo.FileName = "cmd.exe"
-                addproduct.StartInfo.Arguments = command_line
-                addproduct.StartInfo.WorkingDirectory = ts_inst_bin
+                theProc.StartInfo.UseShellExecute = False
+                theProc.StartInfo.FileName = "cmd.exe"
+                theProc.StartInfo.Arguments = command_line
+                theProc.StartInfo.WorkingDirectory = ts_inst_bin
                 Call TSC_UploadTdpToServer_diagnostic_file_write("", "command_line: " & command_line_print)
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
                 End If
-                addproduct.Start()
+                theProc.Start()
                 If TS_TDP_WaitForUpload Then
-                    addproduct.WaitForExit()
-                    If addproduct.ExitCode = 0 Then
+                    theProc.WaitForExit()
+                    If theProc.ExitCode = 0 Then
                         Call iSwApp.SendMsgToUser2("uploadtdp " & outputfilename & " - Successful", CInt(swMessageBoxIcon_e.swMbInformation), CInt(swMessageBoxBtn_e.swMbOk))
                     Else
                         Call iSwApp.SendMsgToUser2("uploadtdp " & outputfilename & " - Failed", CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
@@ -1275,14 +1275,14 @@ Partial Public Class SwAddin
                 Call diagnostic_file.Flush()
             End If
 
-            Dim addproduct As New Process
+            Dim theProc As New Process
             Try
-                addproduct.StartInfo.UseShellExecute = False
-                addproduct.StartInfo.FileName = "cmd.exe"
-                addproduct.StartInfo.Arguments = command_line
-                addproduct.StartInfo.WorkingDirectory = ts_inst_bin
-                addproduct.Start()
-                addproduct.WaitForExit()
+                theProc.StartInfo.UseShellExecute = False
+                theProc.StartInfo.FileName = "cmd.exe"
+                theProc.StartInfo.Arguments = command_line
+                theProc.StartInfo.WorkingDirectory = ts_inst_bin
+                theProc.Start()
+                theProc.WaitForExit()
                 Call TSC_UploadTdpToServer_diagnostic_file_write("", "GetProjects_TDP WaitForExit")
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
@@ -1383,7 +1383,7 @@ Partial Public Class SwAddin
                 UserTDPage.TS_TDP_ProjectID.Add("Self")
                 UserTDPage.TS_TDP_ProjectName.Add("Self")
                 UserTDPage.TS_TDP_ProjectDescription.Add("Self")
-                Call iSwApp.SendMsgToUser2("createtdp " & addproduct.StartInfo.WorkingDirectory & addproduct.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
+                Call iSwApp.SendMsgToUser2("createtdp " & theProc.StartInfo.WorkingDirectory & theProc.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
             End Try
 
         End If
@@ -1441,14 +1441,14 @@ Partial Public Class SwAddin
                 Call diagnostic_file.Flush()
             End If
 
-            Dim addproduct As New Process
+            Dim theProc As New Process
             Try
-                addproduct.StartInfo.UseShellExecute = False
-                addproduct.StartInfo.FileName = "cmd.exe"
-                addproduct.StartInfo.Arguments = command_line
-                addproduct.StartInfo.WorkingDirectory = ts_inst_bin
-                addproduct.Start()
-                addproduct.WaitForExit()
+                theProc.StartInfo.UseShellExecute = False
+                theProc.StartInfo.FileName = "cmd.exe"
+                theProc.StartInfo.Arguments = command_line
+                theProc.StartInfo.WorkingDirectory = ts_inst_bin
+                theProc.Start()
+                theProc.WaitForExit()
                 Call TSC_UploadTdpToServer_diagnostic_file_write("", "GetConfigs_TDP WaitForExit")
                 If diagnostic_file_open = 1 Then
                     Call diagnostic_file.Flush()
@@ -1507,7 +1507,7 @@ Partial Public Class SwAddin
                     Call iSwApp.SendMsgToUser2("Unable to get List of configs please check URL, User Email & Password", CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
                 End If
             Catch ex As Exception
-                Call iSwApp.SendMsgToUser2("createtdp " & addproduct.StartInfo.WorkingDirectory & addproduct.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
+                Call iSwApp.SendMsgToUser2("createtdp " & theProc.StartInfo.WorkingDirectory & theProc.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
             End Try
         End If
 
@@ -1562,14 +1562,14 @@ Partial Public Class SwAddin
                 Call diagnostic_file.Flush()
             End If
 
-            Dim addproduct As New Process
+            Dim theProc As New Process
             Try
-                addproduct.StartInfo.UseShellExecute = False
-                addproduct.StartInfo.FileName = "cmd.exe"
-                addproduct.StartInfo.Arguments = command_line
-                addproduct.StartInfo.WorkingDirectory = ts_inst_bin
-                addproduct.Start()
-                addproduct.WaitForExit()
+                theProc.StartInfo.UseShellExecute = False
+                theProc.StartInfo.FileName = "cmd.exe"
+                theProc.StartInfo.Arguments = command_line
+                theProc.StartInfo.WorkingDirectory = ts_inst_bin
+                theProc.Start()
+                theProc.WaitForExit()
                 Call TSC_UploadTdpToServer_diagnostic_file_write("", "GetoutputTypes_TDP WaitForExit")
 
                 If diagnostic_file_open = 1 Then
@@ -1604,7 +1604,7 @@ Partial Public Class SwAddin
                     Call iSwApp.SendMsgToUser2("Unable to get List of Output Types please check URL, User Email & Password", CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
                 End If
             Catch ex As Exception
-                Call iSwApp.SendMsgToUser2("createtdp " & addproduct.StartInfo.WorkingDirectory & addproduct.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
+                Call iSwApp.SendMsgToUser2("createtdp " & theProc.StartInfo.WorkingDirectory & theProc.StartInfo.FileName & " - " & ex.Message, CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
             End Try
 
 
