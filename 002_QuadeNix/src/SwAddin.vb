@@ -418,15 +418,15 @@ Partial Public Class SwAddin
     End Sub
 
     Public Sub ParseFilename(ByRef sFileName As String)
-        Const PrivateProfileString As String = "tdp"
+        Const FileExt As String = "tdp"
         Dim ss1 As String, ss2 As String
         Dim lPosition As Long, lCount As Long
         Dim iStart As Integer
 
-        ss1 = "." & PrivateProfileString
+        ss1 = "." & FileExt
 
         sFileName = Trim(Left(sFileName, Len(sFileName) - 1))
-        sFileName = Trim(Left(sFileName, Len(sFileName) - Len(PrivateProfileString)))
+        sFileName = Trim(Left(sFileName, Len(sFileName) - Len(FileExt)))
         'say 123.474.test.
         ss2 = LCase(sFileName)
         lCount = 0
@@ -644,80 +644,80 @@ Partial Public Class SwAddin
     End Sub
 
     Public Sub TSC_UploadTdpToServer_GetServer()
-        Dim outputfilename As String
-        outputfilename = System.Environment.GetEnvironmentVariable("APPDATA") + "\theorem\TSC_TDP_SolidWorks.config"
+        Dim settings_file_name As String
+        settings_file_name = System.Environment.GetEnvironmentVariable("APPDATA") + "\theorem\TSC_TDP_SolidWorks.config"
 
-        If System.IO.File.Exists(outputfilename) Then
-            Dim diagnostic_file As StreamReader = Nothing
+        If System.IO.File.Exists(settings_file_name) Then
+            Dim settings_file As StreamReader = Nothing
             Try
-                diagnostic_file = My.Computer.FileSystem.OpenTextFileReader(outputfilename)
+                settings_file = My.Computer.FileSystem.OpenTextFileReader(settings_file_name)
 
-                Dim authCode As String
+                Dim setting As String
 
                 Dim encryptor As Simple3Des = New Simple3Des("TSC_TDP_SolidWorks")
 
                 ' Decrypt the data and store in a string by calling the Decrypt().
                 ' function.
-                TS_TDP_ServerUrl = encryptor.DecryptData(diagnostic_file.ReadLine())
-                TS_TDP_UserEmail = encryptor.DecryptData(diagnostic_file.ReadLine())
-                TS_TDP_UserPassword = encryptor.DecryptData(diagnostic_file.ReadLine())
+                TS_TDP_ServerUrl = encryptor.DecryptData(settings_file.ReadLine())
+                TS_TDP_UserEmail = encryptor.DecryptData(settings_file.ReadLine())
+                TS_TDP_UserPassword = encryptor.DecryptData(settings_file.ReadLine())
                 Try
-                    authCode = encryptor.DecryptData(diagnostic_file.ReadLine())
-                    If authCode <> "" Then
-                        TS_TDP_ProjectId = authCode
+                    setting = encryptor.DecryptData(settings_file.ReadLine())
+                    If setting <> "" Then
+                        TS_TDP_ProjectId = setting
                     End If
-                    authCode = encryptor.DecryptData(diagnostic_file.ReadLine())
-                    If authCode <> "" Then
-                        TS_TDP_ConfigId = authCode
+                    setting = encryptor.DecryptData(settings_file.ReadLine())
+                    If setting <> "" Then
+                        TS_TDP_ConfigId = setting
                     End If
-                    authCode = encryptor.DecryptData(diagnostic_file.ReadLine())
-                    If authCode <> "" Then
-                        TS_TDP_OutputTypes = authCode
+                    setting = encryptor.DecryptData(settings_file.ReadLine())
+                    If setting <> "" Then
+                        TS_TDP_OutputTypes = setting
                     End If
                 Catch
                     TS_TDP_OutputTypes = ""
                 End Try
 
-                Call diagnostic_file.Close()
-                Call TSC_UploadTdpToServer_diagnostic_file_write("Debug", "TS_TDP_ServerUrl : " & outputfilename & " : " & TS_TDP_ServerUrl)
+                Call settings_file.Close()
+                Call TSC_UploadTdpToServer_diagnostic_file_write("Debug", "TS_TDP_ServerUrl : " & settings_file_name & " : " & TS_TDP_ServerUrl)
 
             Catch
-                If diagnostic_file IsNot Nothing Then diagnostic_file.Close()
-                Call TSC_UploadTdpToServer_diagnostic_file_write("", "Failed to read " & outputfilename)
+                If settings_file IsNot Nothing Then settings_file.Close()
+                Call TSC_UploadTdpToServer_diagnostic_file_write("", "Failed to read " & settings_file_name)
             End Try
         End If
 
     End Sub
 
     Public Shared Sub TSC_UploadTdpToServer_PutServer()
-        Dim outputfilename As String
-        Dim diagnostic_file As StreamWriter = Nothing
+        Dim settings_file_name As String
+        Dim settings_file As StreamWriter = Nothing
 
         Dim encryptor As Simple3Des = New Simple3Des("TSC_TDP_SolidWorks")
 
-        outputfilename = System.Environment.GetEnvironmentVariable("APPDATA") + "\theorem\TSC_TDP_SolidWorks.config"
+        settings_file_name = System.Environment.GetEnvironmentVariable("APPDATA") + "\theorem\TSC_TDP_SolidWorks.config"
         Try
 
-            diagnostic_file = My.Computer.FileSystem.OpenTextFileWriter(outputfilename, False)
+            settings_file = My.Computer.FileSystem.OpenTextFileWriter(settings_file_name, False)
 
-            diagnostic_file.WriteLine(encryptor.EncryptData(TS_TDP_ServerUrl))
-            diagnostic_file.WriteLine(encryptor.EncryptData(TS_TDP_UserEmail))
-            diagnostic_file.WriteLine(encryptor.EncryptData(TS_TDP_UserPassword))
+            settings_file.WriteLine(encryptor.EncryptData(TS_TDP_ServerUrl))
+            settings_file.WriteLine(encryptor.EncryptData(TS_TDP_UserEmail))
+            settings_file.WriteLine(encryptor.EncryptData(TS_TDP_UserPassword))
             If TS_TDP_ProjectId IsNot Nothing Then
-                diagnostic_file.WriteLine(encryptor.EncryptData(TS_TDP_ProjectId))
+                settings_file.WriteLine(encryptor.EncryptData(TS_TDP_ProjectId))
             Else
-                diagnostic_file.WriteLine(encryptor.EncryptData(""))
+                settings_file.WriteLine(encryptor.EncryptData(""))
             End If
             If TS_TDP_ConfigId IsNot Nothing Then
-                diagnostic_file.WriteLine(encryptor.EncryptData(TS_TDP_ConfigId))
+                settings_file.WriteLine(encryptor.EncryptData(TS_TDP_ConfigId))
             Else
-                diagnostic_file.WriteLine(encryptor.EncryptData(""))
+                settings_file.WriteLine(encryptor.EncryptData(""))
             End If
-            diagnostic_file.WriteLine(encryptor.EncryptData(TS_TDP_OutputTypes))
-            diagnostic_file.Close()
+            settings_file.WriteLine(encryptor.EncryptData(TS_TDP_OutputTypes))
+            settings_file.Close()
 
         Catch ex As Exception
-            If diagnostic_file IsNot Nothing Then diagnostic_file.Close()
+            If settings_file IsNot Nothing Then settings_file.Close()
         End Try
 
     End Sub
