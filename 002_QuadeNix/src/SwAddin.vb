@@ -60,7 +60,6 @@ Partial Public Class SwAddin
 
     Dim starttimestamp As DateTime
     Dim finishtimestamp As DateTime
-    Dim myProcess As New Process
     Dim ProcID As Integer
 #End Region
 
@@ -221,7 +220,6 @@ Partial Public Class SwAddin
             diagnostic_file = My.Computer.FileSystem.OpenTextFileWriter(diagnostic_file_name, True)
             diagnostic_file_open = 1
         Catch ex As Exception
-            Dim msg As String = "Failed to open " & diagnostic_file_name
             Call iSwApp.SendMsgToUser2("diagnostic_file_name Catch", CInt(swMessageBoxIcon_e.swMbWarning), CInt(swMessageBoxBtn_e.swMbOk))
         End Try
 
@@ -771,14 +769,11 @@ Partial Public Class SwAddin
         End If
 
         Dim iMainAssembly As Assembly
-        Dim MainCmdEnumValue As Integer
         Dim bResult As Boolean
         Dim iCmdID As Object
 
 
         iMainAssembly = System.Reflection.Assembly.GetAssembly(Me.GetType())
-
-        MainCmdEnumValue = 0
 
         Dim CreateCmdFail As Boolean = False
 
@@ -821,9 +816,7 @@ Partial Public Class SwAddin
             cmdTab = iCmdMgr.GetCommandTab(docType, Title)
 
             If Not cmdTab Is Nothing And Not bResult Or CreateCmdFail Then
-                Dim res As Boolean
-
-                res = iCmdMgr.RemoveCommandTab(cmdTab)
+                iCmdMgr.RemoveCommandTab(cmdTab)
                 cmdTab = Nothing
             End If
 
@@ -840,15 +833,15 @@ Partial Public Class SwAddin
 
 
                 'Add 2nd command group
-                Dim cmdTabBox5 As ICommandTabBox = cmdTab.AddCommandTabBox()
+                Dim cmdTabBox2 As ICommandTabBox = cmdTab.AddCommandTabBox()
                 Dim cmdIDs1(0) As Integer
                 Dim TextType1(0) As Integer
 
                 cmdIDs1(0) = iCmdGroup.CommandID(cmdIndex0)
                 TextType1(0) = CInt(swCommandTabButtonTextDisplay_e.swCommandTabButton_TextHorizontal)
-                cmdTabBox5.AddCommands(cmdIDs1, TextType1)
+                cmdTabBox2.AddCommands(cmdIDs1, TextType1)
 
-                cmdTab.AddSeparator(cmdTabBox5, cmdIDs1(0))
+                cmdTab.AddSeparator(cmdTabBox2, cmdIDs1(0))
             End If
         Next docType
         iMainAssembly = Nothing
@@ -1747,15 +1740,12 @@ Partial Public Class SwAddin
         Dim Strglen As Integer
         Dim EqualPosn As Integer
         Dim StartPos As Integer
-        Dim EndPos As Integer
         Dim CRLF As String
         Dim EqualText As String
-        Dim RemText As String
         Dim PartEndPosn As Integer
         Dim PartStPosn As Integer
         Dim RemPojPos As Integer
         Dim RemFlag As Integer
-        Dim EndStringText As String
         Dim logValue As String
 
         get_TSENV_var = System.Environment.GetEnvironmentVariable(variable)

@@ -83,7 +83,6 @@ Public Class UserTDPage
 
     Public Shared TS_TDP_WaitForUpload_Button As PropertyManagerPageCheckbox
     Public Shared WaitForUploadbuttonID As Integer = 19
-    Public Shared TS_TDP__Button As PropertyManagerPageCheckbox
     Public Shared TS_TDP_DeleteTDP_Button As PropertyManagerPageCheckbox
     Public Shared DeleteTDPbuttonID As Integer = 20
     Public Shared TS_TDP_Copy_Button As PropertyManagerPageCheckbox
