@@ -141,9 +141,9 @@ Partial Public Class SwAddin
         End If
         'Setup callbacks
         iSwApp.SetAddinCallbackInfo(0, Me, addinID)
-        iSwApp.AddFileSaveAsItem2(addinID, "JT_FileSave", "JT file (*.jt)", "jt", 1)
-        iSwApp.AddFileSaveAsItem2(addinID, "JT_FileSave", "JT file (*.jt)", "jt", 2)
-        iSwApp.AddFileSaveAsItem2(addinID, "PLMXML_FileSave", "PLMXML file (*.plmxml)", "plmxml", 2)
+        iSwApp.AddFileSaveAsItem2(addinID, "JT_FileSave", "JT file (*.jt)", "jt", swDocumentTypes_e.swDocPART)
+        iSwApp.AddFileSaveAsItem2(addinID, "JT_FileSave", "JT file (*.jt)", "jt", swDocumentTypes_e.swDocASSEMBLY)
+        iSwApp.AddFileSaveAsItem2(addinID, "PLMXML_FileSave", "PLMXML file (*.plmxml)", "plmxml", swDocumentTypes_e.swDocASSEMBLY)
         iSwApp.AddFileOpenItem3(addinID, "PLMXML_FileOpen", "PLMXML file (*.plmxml)", "plmxml", "", "")
         iSwApp.AddFileOpenItem3(addinID, "JT_FileOpen", "JT file (*.jt)", "jt", "", "")
 
@@ -204,9 +204,9 @@ Partial Public Class SwAddin
     ''' </summary>
     Public Function DisconnectFromSW() As Boolean Implements SolidWorks.Interop.swpublished.SwAddin.DisconnectFromSW
         'Remove callbacks
-        iSwApp.RemoveFileSaveAsItem2(addinID, "JT_FileSave", "JT file (*.jt)", "jt", 1)
-        iSwApp.RemoveFileSaveAsItem2(addinID, "JT_FileSave", "JT file (*.jt)", "jt", 2)
-        iSwApp.RemoveFileSaveAsItem2(addinID, "PLMXML_FileSave", "PLMXML file (*.plmxml)", "plmxml", 2)
+        iSwApp.RemoveFileSaveAsItem2(addinID, "JT_FileSave", "JT file (*.jt)", "jt", swDocumentTypes_e.swDocPART)
+        iSwApp.RemoveFileSaveAsItem2(addinID, "JT_FileSave", "JT file (*.jt)", "jt", swDocumentTypes_e.swDocASSEMBLY)
+        iSwApp.RemoveFileSaveAsItem2(addinID, "PLMXML_FileSave", "PLMXML file (*.plmxml)", "plmxml", swDocumentTypes_e.swDocASSEMBLY)
         iSwApp.RemoveFileOpenItem2(addinID, "PLMXML_FileOpen", "PLMXML file (*.plmxml)", "plmxml")
         iSwApp.RemoveFileOpenItem2(addinID, "JT_FileOpen", "JT file (*.jt)", "jt")
         RemoveCommandMgr()
@@ -227,14 +227,12 @@ Partial Public Class SwAddin
 
     Public Sub JT_FileSave(ByVal sFileName As String)
 
-        Dim sFileExt As String = " "
-        sFileExt = "jt"
+        Dim sFileExt As String = "jt"
         Dim sFileExtPos As Long
         Dim i As Long
         Dim iStartPos As Integer
         Dim sTmp As String
-        Dim dblTmp As Long
-        Dim sTmp2 As String
+        Dim lCount As Long
 
         Dim sFileExtWithDot As String
         sFileExtWithDot = "." + sFileExt
@@ -257,17 +255,17 @@ Partial Public Class SwAddin
         Loop Until sFileExtPos <= 0
 
         'Get the last occurancy of array in the file name
-        dblTmp = i \ 2
+        lCount = i \ 2
         'A trick to find the last occurance of a chair in a string:
         sTmp = LCase(sFileName)
         iStartPos = -1
         Do
             sFileExtPos = InStrRev(sTmp, LCase((sFileExtWithDot)), iStartPos, CompareMethod.Text)
             If sFileExtPos > 0 Then
-                dblTmp = dblTmp - 1
+                lCount = lCount - 1
                 iStartPos = sFileExtPos - 1
             End If
-        Loop Until (sFileExtPos <= 0) Or (dblTmp < 0)
+        Loop Until (sFileExtPos <= 0) Or (lCount < 0)
         sFileName = Left(sFileName, iStartPos) + sFileExtWithDot
         If (debug) Then
             iSwApp.SendMsgToUser("SwAddin JT_FileSave sFileName " & sFileName)
@@ -281,17 +279,15 @@ Partial Public Class SwAddin
         If (debug) Then
             iSwApp.SendMsgToUser("SwAddin PLMXML_FileSave")
         End If
-        Dim sFileExt As String = " "
+        Dim sFileExt As String = "plmxml"
         If (debug) Then
             iSwApp.SendMsgToUser("SwAddin PLMXML_FileSave sFileName " & sFileName)
         End If
-        sFileExt = "plmxml"
         Dim sFileExtPos As Long
         Dim i As Long
         Dim iStartPos As Integer
         Dim sTmp As String
-        Dim dblTmp As Long
-        Dim sTmp2 As String
+        Dim lCount As Long
 
         Dim sFileExtWithDot As String
         sFileExtWithDot = "." + sFileExt
@@ -320,17 +316,17 @@ Partial Public Class SwAddin
         End If
 
         'Get the last occurancy of array in the file name
-        dblTmp = i \ 2
+        lCount = i \ 2
         'A trick to find the last occurance of a chair in a string:
         sTmp = LCase(sFileName)
         iStartPos = -1
         Do
             sFileExtPos = InStrRev(sTmp, LCase((sFileExtWithDot)), iStartPos, CompareMethod.Text)
             If sFileExtPos > 0 Then
-                dblTmp = dblTmp - 1
+                lCount = lCount - 1
                 iStartPos = sFileExtPos - 1
             End If
-        Loop Until (sFileExtPos <= 0) Or (dblTmp < 0)
+        Loop Until (sFileExtPos <= 0) Or (lCount < 0)
         If (debug) Then
             iSwApp.SendMsgToUser("SwAddin PLMXML_FileSave sFileName " & sFileName)
         End If
@@ -377,7 +373,7 @@ Partial Public Class SwAddin
 
         thisAssembly = System.Reflection.Assembly.GetAssembly(Me.[GetType]())
 
-        Dim cmdID As Integer = CInt(mainCmdGroupID)
+        Dim cmdID As Integer = mainCmdGroupID
 
         bRet = iCmdMgr.GetGroupDataFromRegistry(mainCmdGroupID, id1)
 
@@ -591,8 +587,6 @@ Partial Public Class SwAddin
 
         path = objModel.GetPathName
 
-        Dim cwd As String = Environment.GetEnvironmentVariable("PATH")
-
         If path = "" Then
             iSwApp.SendMsgToUser("A brand new document cannot be converted, please save first.")
             Return
@@ -628,10 +622,9 @@ Partial Public Class SwAddin
                 theProc.StartInfo.UseShellExecute = False
 
                 theProc.StartInfo.FileName = "cmd.exe"
-                Dim strComspec = ts_inst_bin
 
                 theProc.StartInfo.Arguments = command_line
-                theProc.StartInfo.WorkingDirectory = strComspec
+                theProc.StartInfo.WorkingDirectory = ts_inst_bin
                 theProc.Start()
                 theProc.WaitForExit()
                 If debug Then
@@ -680,9 +673,8 @@ Partial Public Class SwAddin
 
                 theProc.StartInfo.UseShellExecute = False
                 theProc.StartInfo.FileName = "cmd.exe"
-                Dim strComspec = ts_inst_bin
                 theProc.StartInfo.Arguments = command_line
-                theProc.StartInfo.WorkingDirectory = strComspec
+                theProc.StartInfo.WorkingDirectory = ts_inst_bin
 
                 theProc.Start()
                 theProc.WaitForExit()
@@ -743,9 +735,8 @@ Partial Public Class SwAddin
                 theProc.StartInfo.UseShellExecute = False
 
                 theProc.StartInfo.FileName = "cmd.exe"
-                Dim strComspec = ts_inst_bin
                 theProc.StartInfo.Arguments = command_line
-                theProc.StartInfo.WorkingDirectory = strComspec
+                theProc.StartInfo.WorkingDirectory = ts_inst_bin
                 theProc.Start()
                 theProc.WaitForExit()
                 If debug Then

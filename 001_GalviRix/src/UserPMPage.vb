@@ -210,20 +210,18 @@ Public Class UserPMPage
         group1 = tab1.AddGroupBox(group1ID, "Configuration :", swAddGroupBoxOptions_e.swGroupBoxOptions_Visible)
         group1.Expanded = True
 
-        controlType = 6  ' listbox
-        align = 2
-        options = 3
+        controlType = swPropertyManagerPageControlType_e.swControlType_Listbox
+        align = swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent
+        options = swAddControlOptions_e.swControlOptions_Visible Or swAddControlOptions_e.swControlOptions_Enabled
         configurationList = (group1.AddControl(configurationListID, controlType, "List here", align, options, "List of found configurations"))
         configurationList.Height = 150
 
-        controlType = 1  ' label
-        align = 1
-        options = 3
+        controlType = swPropertyManagerPageControlType_e.swControlType_Label
+        align = swPropertyManagerPageControlLeftAlign_e.swControlAlign_LeftEdge
         label2 = group1.AddControl(label2ID, controlType, "Description :", align, options, "Configuration description")
 
-        controlType = 5  ' textbox
-        align = 2
-        options = 3
+        controlType = swPropertyManagerPageControlType_e.swControlType_Textbox
+        align = swPropertyManagerPageControlLeftAlign_e.swControlAlign_Indent
         text1 = group1.AddControl(text1ID, controlType, "", align, options, "Configuration description")
     End Sub
 
