@@ -1738,13 +1738,13 @@ Partial Public Class SwAddin
         Dim fileReaderString As String
         Dim fileReader As String
         Dim Strglen As Integer
-        Dim EqualPosn As Integer
+        Dim LineStartPosn As Integer
         Dim StartPos As Integer
         Dim CRLF As String
         Dim EqualText As String
         Dim PartEndPosn As Integer
         Dim PartStPosn As Integer
-        Dim RemPojPos As Integer
+        Dim RemPosn As Integer
         Dim RemFlag As Integer
         Dim logValue As String
 
@@ -1764,17 +1764,17 @@ Partial Public Class SwAddin
                 End If
                 EqualText = "="
                 CRLF = vbCrLf
-                RemPojPos = 0
+                RemPosn = 0
                 RemFlag = 0
                 PartStPosn = 1
                 Do
                     RemFlag = 0
                     PartStPosn = InStr(PartStPosn, fileReader, variable)
                     If PartStPosn > 0 Then
-                        EqualPosn = InStrRev(fileReader, CRLF, PartStPosn)
-                        If EqualPosn >= 0 Then
-                            RemPojPos = InStr(EqualPosn + 1, fileReader, "rem", CompareMethod.Text)
-                            If RemPojPos > EqualPosn And RemPojPos < PartStPosn Then
+                        LineStartPosn = InStrRev(fileReader, CRLF, PartStPosn)
+                        If LineStartPosn >= 0 Then
+                            RemPosn = InStr(LineStartPosn + 1, fileReader, "rem", CompareMethod.Text)
+                            If RemPosn > LineStartPosn And RemPosn < PartStPosn Then
                                 'Commented out line, search further on.
                                 RemFlag = 1
                                 PartStPosn = PartStPosn + 1
